@@ -211,9 +211,9 @@ Public Class DotProgressBar
     Protected Overrides Sub OnPaint(ByVal pe As PaintEventArgs)
         PaintNew(pe)
         If Enabled AndAlso ShowPercentage Then
-            ' Centres the text on the clip rectangle, shifted 2 pixels right and down. Integer
+            ' Centres the text on the item, shifted 2 pixels right and down. Integer
             ' division truncates.
-            pe.Graphics.DrawString(String.Concat(Progress.ToString(), "%"), Font, New SolidBrush(FontColor), (pe.ClipRectangle.Width \ 2 + 2) - CInt(pe.Graphics.MeasureString(String.Concat(Progress.ToString(), "%"), Font).Width) \ 2, (pe.ClipRectangle.Height \ 2 + 2) - CInt(pe.Graphics.MeasureString(String.Concat(Progress.ToString(), "%"), Font).Height) \ 2)
+            pe.Graphics.DrawString(String.Concat(Progress.ToString(), "%"), Font, New SolidBrush(FontColor), (Width \ 2 + 2) - CInt(pe.Graphics.MeasureString(String.Concat(Progress.ToString(), "%"), Font).Width) \ 2, (Height \ 2 + 2) - CInt(pe.Graphics.MeasureString(String.Concat(Progress.ToString(), "%"), Font).Height) \ 2)
         End If
 
     End Sub
@@ -224,7 +224,7 @@ Public Class DotProgressBar
         myG.SmoothingMode = Drawing2D.SmoothingMode.HighQuality
 
         'Elipsenmittelpunkt, Radius und andere nützliche Dinge berechnen -------------------------------------------------------------------------------
-        Dim CalcRect As Rectangle = pe.ClipRectangle
+        Dim CalcRect As New Rectangle(0, 0, Width, Height)
 
         If Style = ControlProject.Style.Dots Then
             ' FillEllipse takes the top-left corner, so the area shrinks by one ball. A 16x16
@@ -319,7 +319,7 @@ Public Class DotProgressBar
     ''' Calculate the locations of the balls.
     ''' </summary>
     ''' <param name="Amount">Amount of balls</param>
-    ''' <param name="DrawRect">Clip Area (of the Paint Event)</param>
+    ''' <param name="DrawRect">Area of the item</param>
     ''' <returns>List of Locations</returns>
     Private Function CalcPoints(ByVal Amount As Integer, ByVal BallSize As Integer, ByVal DrawRect As Rectangle) As PointF()
         ' VB sizes the array by upper bound, so it holds Amount + 1 points. Index Amount lands
