@@ -296,12 +296,12 @@ Public Class DotProgressBar
     Private Function CalcPercentage() As Integer
 
         ' With Minimum 0, Maximum 100 and Value 37 this returns 37. If Maximum equals Minimum
-        ' and Value is not zero, the division gives infinity and CInt throws
+        ' and Value is not Minimum, the division gives infinity and CInt throws
         ' OverflowException.
         Dim btw As Integer = (-1 * Minimum) + Maximum
 
-        If Value <> 0 Then
-            Dim x As Integer = CInt(Value / btw * 100)
+        If Value <> Minimum Then
+            Dim x As Integer = CInt((Value - Minimum) / btw * 100)
             Return x
         Else
             Return 0
@@ -322,12 +322,10 @@ Public Class DotProgressBar
     ''' <param name="DrawRect">Area of the item</param>
     ''' <returns>List of Locations</returns>
     Private Function CalcPoints(ByVal Amount As Integer, ByVal BallSize As Integer, ByVal DrawRect As Rectangle) As PointF()
-        ' VB sizes the array by upper bound, so it holds Amount + 1 points. Index Amount lands
-        ' on the same position as index 0.
-        Dim array(Amount) As PointF
+        Dim array(Amount - 1) As PointF
         Dim Quersumme As Integer
         Dim CText As String = ""
-        For i As Integer = 0 To Amount
+        For i As Integer = 0 To Amount - 1
             Quersumme += i
             ' Points are offsets from the centre of DrawRect, on an ellipse with half its
             ' width and height as radii.
