@@ -341,9 +341,6 @@ Public Class DotProgressBar
         Image = New Bitmap(Width, Height)
         DisplayStyle = ToolStripItemDisplayStyle.Image
         ForeColor = Color.Green
-        ' Each call adds another handler. A second call makes each tick advance Value twice.
-        AddHandler myTimer.Tick, AddressOf Me_myTimer_Tick
-        AddHandler AutomaticChanged, AddressOf Me_AutomaticChanged
     End Sub
 
     Protected Overrides ReadOnly Property DefaultSize() As Size
@@ -419,6 +416,8 @@ Public Class DotProgressBar
 
     Public Sub New()
         Init()
+        AddHandler myTimer.Tick, AddressOf Me_myTimer_Tick
+        AddHandler AutomaticChanged, AddressOf Me_AutomaticChanged
 
     End Sub
 
