@@ -11,7 +11,7 @@ Module Program
         Dim spinningBar As New DotProgressBar()
 
         Dim strip As New StatusStrip()
-        strip.Items.AddRange(New ToolStripItem() {fixedBar, linesBar, spinningBar})
+        strip.Items.AddRange(New ToolStripItem() {linesBar, spinningBar, fixedBar})
         Dim form As New Form()
         form.Text = "DotProgressBar"
         form.Controls.Add(strip)
