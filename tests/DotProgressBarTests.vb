@@ -47,16 +47,12 @@ Public Class DotProgressBarTests
         Dim seen As New HashSet(Of Point)
         Dim found As New List(Of List(Of Point))
         For Each start In From y In Enumerable.Range(area.Top, area.Height), x In Enumerable.Range(area.Left, area.Width) Select New Point(x, y)
-            If seen.Contains(start) OrElse Not test(bmp.GetPixel(start.X, start.Y)) Then Continue For
+            If Not test(bmp.GetPixel(start.X, start.Y)) OrElse Not seen.Add(start) Then Continue For
             Dim blob As New List(Of Point) From {start}
-            seen.Add(start)
             Dim i = 0
             While i < blob.Count
                 For Each p In {New Point(blob(i).X + 1, blob(i).Y), New Point(blob(i).X - 1, blob(i).Y), New Point(blob(i).X, blob(i).Y + 1), New Point(blob(i).X, blob(i).Y - 1)}
-                    If area.Contains(p) AndAlso Not seen.Contains(p) AndAlso test(bmp.GetPixel(p.X, p.Y)) Then
-                        seen.Add(p)
-                        blob.Add(p)
-                    End If
+                    If area.Contains(p) AndAlso test(bmp.GetPixel(p.X, p.Y)) AndAlso seen.Add(p) Then blob.Add(p)
                 Next
                 i += 1
             End While
