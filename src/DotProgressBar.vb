@@ -84,9 +84,9 @@ Public Class DotProgressBar
             Return gl_Value
         End Get
         Set(ByVal value As Integer)
-            ' Value never stays at Maximum: reaching it wraps to Minimum, which makes the
-            ' timer loop 0 to Elements - 1 in automatic mode.
-            If value >= Maximum Then
+            ' Above Maximum, Value wraps to Minimum. In automatic mode it wraps on reaching
+            ' Maximum too, which makes the timer loop 0 to Elements - 1.
+            If value > Maximum OrElse (value = Maximum AndAlso Automatic) Then
                 value = Minimum
             End If
             gl_Value = value

@@ -97,6 +97,8 @@ Public Class DotProgressBarTests
         Assert.Equal(37, bar.Progress)
         Assert.Equal(1, changes)
         bar.Value = 100
+        Assert.Equal(100, bar.Progress)
+        bar.Value = 101
         Assert.Equal(0, bar.Value)
         Using form = Shown(bar)
             Assert.Empty(Blobs(Snap(form), bar.Bounds, AddressOf Full))
@@ -161,6 +163,8 @@ Public Class DotProgressBarTests
             Dim two = Snap(form)
             Assert.Equal(2, bar.Value)
             Assert.NotEqual(Blobs(one, bar.Bounds, AddressOf Full).Select(Function(b) b(0)), Blobs(two, bar.Bounds, AddressOf Full).Select(Function(b) b(0)))
+            Pump(Function() bar.Value = 0 OrElse bar.Value = 7)
+            Assert.Equal(0, bar.Value)
             bar.StopGoing()
             Assert.Equal({0, 100, 30}, {bar.Minimum, bar.Maximum, bar.Value})
             Dim watch = Stopwatch.StartNew()
