@@ -20,9 +20,6 @@ Public Class DotProgressBar
 
 #Region "Eventhandlers"
 
-    Private oldMax As Integer = Maximum
-    Private oldMin As Integer = Minimum
-    Private oldValue As Integer = Value
     Private myTimer As New Timer
 #End Region
 
@@ -31,6 +28,10 @@ Public Class DotProgressBar
     Private gl_Maximum As Integer = 100
     Private gl_Minimum As Integer = 0
     Private gl_Value As Integer = 0
+    ' Fields are initialized in order, so these come after the ones they copy.
+    Private oldMax As Integer = Maximum
+    Private oldMin As Integer = Minimum
+    Private oldValue As Integer = Value
     Private gl_BallSize As Integer = 5
     Private gl_Elements As Integer = 7
     Private gl_Endless As Boolean

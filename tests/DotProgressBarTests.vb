@@ -152,7 +152,10 @@ Public Class DotProgressBarTests
 
     <Fact>
     Public Sub StartGoing_SpinsOverElementsAndStopGoingRestoresTheRange()
-        Dim bar As New DotProgressBar() With {.Value = 30, .RotationSpeed = 50}
+        Dim bar As New DotProgressBar() With {.RotationSpeed = 50}
+        bar.StopGoing()
+        bar.Value = 30
+        Assert.Equal({0, 100, 30}, {bar.Minimum, bar.Maximum, bar.Value})
         Using form = Shown(bar)
             bar.StartGoing()
             Assert.True(bar.IsGoing)
