@@ -214,7 +214,9 @@ Public Class DotProgressBar
         If Enabled AndAlso ShowPercentage Then
             ' Centres the text on the item, shifted 2 pixels right and down. Integer
             ' division truncates.
-            pe.Graphics.DrawString(String.Concat(Progress.ToString(), "%"), Font, New SolidBrush(FontColor), (Width \ 2 + 2) - CInt(pe.Graphics.MeasureString(String.Concat(Progress.ToString(), "%"), Font).Width) \ 2, (Height \ 2 + 2) - CInt(pe.Graphics.MeasureString(String.Concat(Progress.ToString(), "%"), Font).Height) \ 2)
+            Dim myBrush As New SolidBrush(FontColor)
+            pe.Graphics.DrawString(String.Concat(Progress.ToString(), "%"), Font, myBrush, (Width \ 2 + 2) - CInt(pe.Graphics.MeasureString(String.Concat(Progress.ToString(), "%"), Font).Width) \ 2, (Height \ 2 + 2) - CInt(pe.Graphics.MeasureString(String.Concat(Progress.ToString(), "%"), Font).Height) \ 2)
+            myBrush.Dispose()
         End If
 
     End Sub
@@ -282,15 +284,19 @@ Public Class DotProgressBar
     Private Sub DrawPoint(ByRef myG As Graphics, ByVal Alpha As Integer, ByVal myPoint As PointF, ByVal CalcRect As Rectangle, ByVal BallSize As Integer)
         Dim myBrush As Brush = New SolidBrush(Color.FromArgb(Alpha, ForeColor))
         myG.FillEllipse(myBrush, myPoint.X + CInt(CalcRect.Width / 2), myPoint.Y + CInt(CalcRect.Height / 2), CSng(BallSize), CSng(BallSize))
+        myBrush.Dispose()
     End Sub
 
     Private Sub DrawLines(ByRef myG As Graphics, ByVal Alpha As Integer, ByVal myPoint As PointF, ByVal CalcRect As Rectangle, ByVal BallSize As Integer)
         Dim myPen As New Pen(Color.FromArgb(Alpha, ForeColor), BallSize)
         myG.DrawLine(myPen, New PointF(CSng(CalcRect.Width / 2), CSng(CalcRect.Height / 2)), New PointF(myPoint.X + CInt(CalcRect.Width / 2), myPoint.Y + CInt(CalcRect.Height / 2)))
+        myPen.Dispose()
         ' Filling the hub with BackColor hides the inner spoke ends. It runs after every
         ' spoke, so the last fill lies on top.
         Dim myRect As New Rectangle(CInt(CalcRect.Width / 2) - MiddleCircleSize \ 2, CInt(CalcRect.Height / 2) - MiddleCircleSize \ 2, MiddleCircleSize, MiddleCircleSize)
-        myG.FillEllipse(New SolidBrush(BackColor), myRect)
+        Dim myBrush As New SolidBrush(BackColor)
+        myG.FillEllipse(myBrush, myRect)
+        myBrush.Dispose()
     End Sub
 
 
