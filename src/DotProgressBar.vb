@@ -428,6 +428,13 @@ Public Class DotProgressBar
 
     End Sub
 
+    Protected Overrides Sub Dispose(ByVal disposing As Boolean)
+        If disposing Then
+            myTimer.Dispose()
+        End If
+        MyBase.Dispose(disposing)
+    End Sub
+
 End Class
 
 #End Region
