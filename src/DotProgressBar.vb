@@ -176,7 +176,7 @@ Public Class DotProgressBar
     ''' <summary>
     ''' Timer interval in milliseconds between steps.
     ''' </summary>
-    <DefaultValue(50)> _
+    <DefaultValue(100)> _
     Public Property RotationSpeed() As Integer
         Get
             Return myTimer.Interval
@@ -195,7 +195,7 @@ Public Class DotProgressBar
             RaiseEvent ShowPercentageChanged(Me, New EventArgs)
         End Set
     End Property
-    <DefaultValue(GetType(Color), "Green")> _
+    <DefaultValue(GetType(Color), "ControlText")> _
     Public Property FontColor() As Color
         Get
             Return gl_FontColor
