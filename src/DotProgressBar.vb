@@ -37,7 +37,7 @@ Public Class DotProgressBar
     Private gl_Endless As Boolean
     Private gl_MiddleCircleSize As Integer = 12
     Private gl_Style As Style = 0
-    Private gl_ShowPerecentage As Boolean = False
+    Private gl_ShowPercentage As Boolean = False
     Private gl_FontColor As Color = ForeColor
 
 #End Region
@@ -188,10 +188,10 @@ Public Class DotProgressBar
     <DefaultValue(False)> _
     Public Property ShowPercentage() As Boolean
         Get
-            Return gl_ShowPerecentage
+            Return gl_ShowPercentage
         End Get
         Set(ByVal value As Boolean)
-            gl_ShowPerecentage = value
+            gl_ShowPercentage = value
             RaiseEvent ShowPercentageChanged(Me, New EventArgs)
         End Set
     End Property
