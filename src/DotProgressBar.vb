@@ -36,7 +36,7 @@ Public Class DotProgressBar
     Private gl_Elements As Integer = 7
     Private gl_Endless As Boolean
     Private gl_MiddleCircleSize As Integer = 12
-    Private gl_Style As Style = 0
+    Private gl_Style As Style = Style.Dots
     Private gl_ShowPercentage As Boolean = False
     Private gl_FontColor As Color = ForeColor
 
