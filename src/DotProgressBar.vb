@@ -305,21 +305,18 @@ Public Class DotProgressBar
         ' With Minimum 0, Maximum 100 and Value 37 this returns 37. If Maximum equals Minimum
         ' and Value is not Minimum, the division gives infinity and CInt throws
         ' OverflowException.
-        Dim btw As Integer = (-1 * Minimum) + Maximum
+        Dim range As Integer = (-1 * Minimum) + Maximum
 
         If Value <> Minimum Then
-            Dim x As Integer = CInt((Value - Minimum) / btw * 100)
-            Return x
+            Return CInt((Value - Minimum) / range * 100)
         Else
             Return 0
         End If
     End Function
 
     Private Function WhichOne() As Integer
-        Dim myPercentage As Integer = CalcPercentage()
         ' Number of elements to light: 7 elements at 60% gives CInt(4.2) = 4.
-        Dim cal As Integer = CInt(Elements * (myPercentage / 100))
-        Return cal
+        Return CInt(Elements * (CalcPercentage() / 100))
     End Function
 
     ''' <summary>
