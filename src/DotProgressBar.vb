@@ -327,15 +327,11 @@ Public Class DotProgressBar
     ''' <returns>List of Locations</returns>
     Private Function CalcPoints(ByVal Amount As Integer, ByVal BallSize As Integer, ByVal DrawRect As Rectangle) As PointF()
         Dim array(Amount - 1) As PointF
-        Dim Quersumme As Integer
-        Dim CText As String = ""
         For i As Integer = 0 To Amount - 1
-            Quersumme += i
             ' Points are offsets from the centre of DrawRect, on an ellipse with half its
             ' width and height as radii.
             array(i).X = CSng(DrawRect.Width / 2 * Math.Cos(360 - i * (360 / Amount) * (Math.PI / 180)))
             array(i).Y = CSng(DrawRect.Height / 2 * Math.Sin(360 - i * (360 / Amount) * (Math.PI / 180)))
-            CText = CText & "X: " & CStr(array(i).X) & " Y:" & CStr(array(i).X)
         Next
         Return array
     End Function
