@@ -241,19 +241,19 @@ Public Class DotProgressBar
 
         Dim Alpha As Integer
         Dim nowPoint As PointF
-        Dim myTmp As Integer = WhichOne()
+        Dim litCount As Integer = WhichOne()
 
         For Each nowPoint In myList
             If Enabled Then
                 If Automatic Then
                     ' Brightness rotates with the step: for 7 elements the factor is 255\7 =
                     ' 36, so ctr 3 at step 5 gives 8*36 = 288, wrapped to 33.
-                    Alpha = (ctr + myTmp) * (255 \ Elements)
+                    Alpha = (ctr + litCount) * (255 \ Elements)
                     If Alpha > 255 Then Alpha -= 255
                 Else
                     ' Lights the last WhichOne points. At 7 elements and 50%, WhichOne is
                     ' CInt(3.5) = 4 (half rounds to even), so ctr 3 and up are drawn at 255.
-                    If ctr >= (Elements - myTmp) Then
+                    If ctr >= (Elements - litCount) Then
                         Alpha = 255
                     Else
                         Alpha = 40
